@@ -376,7 +376,7 @@ Friend Class Procesador
                         Next
                     Else
                         demM = New AQTData.AQTDataSet.TAuxMensualMedioDataTable
-                        For Each data In dmds(elem)
+                        For Each data As AQTData.AQTDataSet.TAuxMensualMedioRow In dmds(elem)
                             Dim demRow As AQTData.AQTDataSet.TAuxMensualMedioRow
                             demRow = CType(demM.NewRow, AQTData.AQTDataSet.TAuxMensualMedioRow)
                             demRow.Valor = data.Valor * coef
@@ -425,7 +425,7 @@ Friend Class Procesador
                         Next
                     Else
                         demM = New AQTData.AQTDataSet.TAuxMensualMedioDataTable
-                        For Each data In dmst(elemQ)
+                        For Each data As AQTData.AQTDataSet.TAuxMensualMedioRow In dmst(elemQ)
                             Dim demRow As AQTData.AQTDataSet.TAuxMensualMedioRow
                             demRow = CType(demM.NewRow, AQTData.AQTDataSet.TAuxMensualMedioRow)
                             demRow.Valor = data.Valor * coef
