@@ -128,14 +128,17 @@ Public Class CalculoTests
     End Sub
 
     <Fact>
-    Public Sub UnaAccionDeResumenDesconocidaFalla()
+    Public Sub UnaAccionDeResumenDesconocidaNoSumaNada()
         Dim bda = NuevaCopia()
         Dim vm = Abrir(bda)
         Sql(bda, "UPDATE PlayDatos SET Comandos = '<Accion>SumaOtra</Accion>' WHERE Simulacion = 0 AND Codigo = 301")
         Dim editor As EditorAqtData = Campo(vm, "_mcAqtData")
         Dim procesador As New Procesador(editor, 0)
         Campo(procesador, "_procesos", editor.GetPlayDatos())
-        Dim ex = Assert.Throws(Of TargetInvocationException)(Function() Llama(procesador, "CalculaResumen1Simulacion", 0, Path.Combine(Path.GetDirectoryName(bda), "Base")))
-        Assert.Equal(String.Format(AqtPlayer.My.Resources.errorCalculandoAccion, "SumaOtra", 0, 2), ex.InnerException.Message)
+        Assert.True(Llama(procesador, "CalculaResumen1Simulacion", 0, Path.Combine(Path.GetDirectoryName(bda), "Base")))
+        Dim series = CType(Campo(procesador, "_seriesResumenResultados"), IEnumerable).Cast(Of Object)().Select(Function(s) CType(s.GetType().GetField("Valores").GetValue(s), Single())).ToList()
+        Assert.Equal(2, series.Count)
+        Assert.All(series(0), Sub(v) Assert.Equal(0F, v))
+        Assert.Equal(60.0F, series(1)(0))
     End Sub
 End Class

@@ -1050,6 +1050,7 @@ Friend Class Procesador
         Dim swGraf As IO.StreamWriter
         ' False overwrites the file on each run.
         swGraf = FileIO.FileSystem.OpenTextFileWriter(arch, False, System.Text.Encoding.UTF8)
+        swGraf.NewLine = vbCrLf
         swGraf.WriteLine("<CONTENIDO>")
         swGraf.WriteLine("AQTPlay: Simulacion " & iSim & " -- Fecha y hora: " & Date.Now.ToString)
         ' Earlier content longer than 9 characters is carried over without its first 9 characters,

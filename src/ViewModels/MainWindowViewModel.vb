@@ -724,8 +724,8 @@ Namespace ViewModels
                 Return
             End If
 
-            ' The results index is expected in the AqtPlay folder next to the project file.
-            Dim fichero As String = Path.Combine(Path.GetDirectoryName(_msArchProy), "AqtPlay", "aqtplay.info")
+            ' The results index is expected in the AQTPlay folder next to the project file.
+            Dim fichero As String = Path.Combine(Path.GetDirectoryName(_msArchProy), "AQTPlay", "aqtplay.info")
 
             Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "eGraf.exe")
             If Not File.Exists(exe) Then
