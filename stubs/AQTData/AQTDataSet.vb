@@ -36,6 +36,46 @@ Public MustInherit Class FilaAqt
     End Function
 End Class
 
+''' <summary>Row of a monthly value table (TAuxMensualHistor, TAuxMensualMedio).</summary>
+Public MustInherit Class FilaMensual
+    Inherits FilaAqt
+    Protected Sub New(b As DataRowBuilder)
+        MyBase.New(b)
+    End Sub
+    Public Property Mes As Integer
+        Get
+            Return V("Mes")
+        End Get
+        Set(x As Integer)
+            Me("Mes") = x
+        End Set
+    End Property
+    Public Property Valor As Single
+        Get
+            Return V("Valor")
+        End Get
+        Set(x As Single)
+            Me("Valor") = x
+        End Set
+    End Property
+    Public Property TipoDato As Integer
+        Get
+            Return V("TipoDato")
+        End Get
+        Set(x As Integer)
+            Me("TipoDato") = x
+        End Set
+    End Property
+    Public Property CodElemento As Integer
+        Get
+            Return V("CodElemento")
+        End Get
+        Set(x As Integer)
+            Me("CodElemento") = x
+        End Set
+    End Property
+End Class
+
 Public Class AQTDataSet
     Inherits DataSet
 
@@ -250,7 +290,7 @@ Public Class AQTDataSet
         End Function
     End Class
     Public Class TAuxMensualHistorRow
-        Inherits FilaAqt
+        Inherits FilaMensual
         Friend Sub New(b As DataRowBuilder)
             MyBase.New(b)
         End Sub
@@ -262,38 +302,6 @@ Public Class AQTDataSet
                 Me("Annio") = x
             End Set
         End Property
-        Public Property Mes As Integer
-            Get
-                Return V("Mes")
-            End Get
-            Set(x As Integer)
-                Me("Mes") = x
-            End Set
-        End Property
-        Public Property Valor As Single
-            Get
-                Return V("Valor")
-            End Get
-            Set(x As Single)
-                Me("Valor") = x
-            End Set
-        End Property
-        Public Property TipoDato As Integer
-            Get
-                Return V("TipoDato")
-            End Get
-            Set(x As Integer)
-                Me("TipoDato") = x
-            End Set
-        End Property
-        Public Property CodElemento As Integer
-            Get
-                Return V("CodElemento")
-            End Get
-            Set(x As Integer)
-                Me("CodElemento") = x
-            End Set
-        End Property
     End Class
 
     Public Class TAuxMensualMedioDataTable
@@ -303,42 +311,10 @@ Public Class AQTDataSet
         End Sub
     End Class
     Public Class TAuxMensualMedioRow
-        Inherits FilaAqt
+        Inherits FilaMensual
         Friend Sub New(b As DataRowBuilder)
             MyBase.New(b)
         End Sub
-        Public Property Mes As Integer
-            Get
-                Return V("Mes")
-            End Get
-            Set(x As Integer)
-                Me("Mes") = x
-            End Set
-        End Property
-        Public Property Valor As Single
-            Get
-                Return V("Valor")
-            End Get
-            Set(x As Single)
-                Me("Valor") = x
-            End Set
-        End Property
-        Public Property TipoDato As Integer
-            Get
-                Return V("TipoDato")
-            End Get
-            Set(x As Integer)
-                Me("TipoDato") = x
-            End Set
-        End Property
-        Public Property CodElemento As Integer
-            Get
-                Return V("CodElemento")
-            End Get
-            Set(x As Integer)
-                Me("CodElemento") = x
-            End Set
-        End Property
         Public Property CodEscenario As Integer
             Get
                 Return V("CodEscenario")
