@@ -35,6 +35,7 @@ Public Class ProyectoTests
         Assert.True(hijo.WaitForExit(120000))
         Dim filas = Datos(bda, 1).taPlayDatos.GetData().Where(Function(o) o.Simulacion = 1 And o.Codigo > 100 And o.Codigo < 200)
         Assert.Equal({0.8F, 1.2F, 1.5F}, filas.OrderBy(Function(o) o.Codigo).Select(Function(o) o.Coeficiente))
+        Assert.True(Directory.Exists(Path.Combine(Path.GetDirectoryName(bda), Datos(bda, 2).DameEscenarioActual().PathEscenario)))
     End Sub
 
     <Fact>

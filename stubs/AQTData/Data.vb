@@ -81,7 +81,7 @@ Public Class Data
         Guardar(row.Table)
     End Sub
 
-    ''' <summary>Copies scenario row (and its rows in every per-scenario table) under the next free code.</summary>
+    ''' <summary>Copies scenario row (and its rows in every per-scenario table) under the next free code, and makes its folder beside rutaBda.</summary>
     Public Function CrearDesdeEscenario(rutaBda As String, row As AQTDataSet.EscenarioRow) As AQTDataSet.EscenarioRow
         Dim nuevo As Integer
         Using c = Abrir(rutaBda)
@@ -95,7 +95,9 @@ Public Class Data
                         {row.CodEscenario, nuevo}).ExecuteNonQuery()
             Next
         End Using
-        Return Primera(Cargar(Of AQTDataSet.EscenarioDataTable)("SELECT * FROM Escenario WHERE CodEscenario=@p0", nuevo))
+        Dim copia = Primera(Cargar(Of AQTDataSet.EscenarioDataTable)("SELECT * FROM Escenario WHERE CodEscenario=@p0", nuevo))
+        IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetDirectoryName(IO.Path.GetFullPath(rutaBda)), copia.PathEscenario))
+        Return copia
     End Function
 
     Public Sub UpdatePlayDatos(dt As AQTDataSet.PlayDatosDataTable)
