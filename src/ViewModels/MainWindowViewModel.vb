@@ -293,7 +293,9 @@ Namespace ViewModels
                             If CloseWindow() Then
                                 ' Iniciamos estructuras
                                 _directoriosEscenarios = New List(Of String)() From {}
+                                _procesador = Nothing
                                 Variantes = New ObjectModel.ObservableCollection(Of Variante)()
+                                RaisePropertyChanged("Variantes")
                                 Modificaciones = New List(Of Modificacion)()
                             Else
                                 Return False
