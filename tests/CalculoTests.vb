@@ -59,13 +59,40 @@ Public Class CalculoTests
         Assert.Equal(4, CInt(lector.DameValor("NUMEROSERIES", 0)))
         Assert.Equal({"0", "0", "1", "1", ""}, Split(lector.DameValor("CODELEMENTOS", 0), vbCrLf)(2).Split(CChar(vbTab)))
 
+        Dim seriesBase = Split(lector.DameValor("SERIES", 0), vbCrLf).Select(Function(f) String.Join(vbTab, f.Split(CChar(vbTab)).Take(2)))
         vm.SelectedSimulacion.ModificacionesList(2).Valor = 0.5
         Assert.True(Llama(vm, "GuardaBdaDatosPlayer"))
-        Pasos(procesador, 1)
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        Try
+            Pasos(procesador, 1)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
         lector = Info(bda)
         Assert.Equal(4, CInt(lector.DameValor("NUMEROSERIES", 0)))
         Assert.Contains("Simulaciones anteriores", lector.DameValor("CONTENIDO", 0))
+        Assert.Equal(seriesBase, Split(lector.DameValor("SERIES", 0), vbCrLf).Select(Function(f) String.Join(vbTab, f.Split(CChar(vbTab)).Take(2))))
         Assert.Equal(base.DameTomaRow(31).gtDotAnual * 0.5F, trabajo.DameTomaRow(31).gtDotAnual)
+
+        ' A program row without a model ends the list of programs.
+        Sql(bda, "UPDATE PlayDatos SET Comandos = '' WHERE Simulacion = 1 AND Codigo = 201")
+        Assert.True(Llama(procesador, "LlamaAlPrograma", Campo(procesador, "_varianteCargada")))
+    End Sub
+
+    <Fact>
+    Public Sub CalcularUnaSimulacionDeOtraVariante()
+        Dim bda = NuevaCopia()
+        Dim vm = Abrir(bda)
+        Dim otra As New Variante(2, 2, 1, "Otra")
+        vm.Variantes.Add(otra)
+        vm.SelectedVariante = otra
+        vm.SelectedSimulacion = Nothing
+        Define(vm, 1.5)
+        Dim procesador As New Procesador(Campo(vm, "_mcAqtData"), 1)
+        procesador.CambioDeVariante(2)
+        Assert.True(Llama(Campo(procesador, "_varianteCargada"), "EdicionDatos", 2))
+        Assert.Equal(Datos(bda, 1).DameAportacionHisto(11, 202)(0).Valor * 1.5F, Datos(bda, 2).DameAportacionHisto(11, 202)(0).Valor)
     End Sub
 
     <Fact>
@@ -107,19 +134,25 @@ Public Class CalculoTests
 
     <Fact>
     Public Sub RefrescarElEsquema()
-        Dim vm = Abrir(NuevaCopia())
+        Dim bda = NuevaCopia()
+        Dim conEspacios As String = Path.Combine(Path.GetDirectoryName(bda), "mi  proyecto.bda")
+        File.Move(bda, conEspacios)
+        Dim vm = Abrir(conEspacios)
         Dim ruta As String = vm.SelectedVariante.RutaEscTrabajo
         File.Delete(Path.Combine(ruta, "AQT_Esquema.svg"))
         File.Delete(Path.Combine(ruta, "index.html"))
         Llama(vm, "RefrescarTopo", New Object() {Nothing})
         Assert.Contains("AQT_Esquema.svg", File.ReadAllText(Path.Combine(ruta, "index.html")))
-        Assert.True(File.Exists(Path.Combine(ruta, "AQT_Esquema.svg")))
+        Assert.Contains("mi  proyecto.bda", File.ReadAllText(Path.Combine(ruta, "AQT_Esquema.svg")))
     End Sub
 
     <Fact>
     Public Sub EjecutarProcesoSinAquatoolSeRechaza()
         Dim vm = Abrir(NuevaCopia())
         Define(vm, 1.1)
+        vm.Trabajando = True
+        Llama(vm, "Calcular", Nothing, False)
+        Assert.Null(Campo(vm, "_procesador"))
         Dim procesador As New Procesador(Campo(vm, "_mcAqtData"), vm.SelectedSimulacion.Id)
         Dim mensajes As New List(Of String)
         AddHandler procesador.MostrarMensaje, Sub(o, e) mensajes.Add(o.ToString())

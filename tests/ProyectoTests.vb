@@ -30,7 +30,7 @@ Public Class ProyectoTests
     Public Sub LineaDeComandosGuardaLosCoeficientes()
         Dim bda = NuevaCopia()
         Dim hijo As New Process()
-        hijo.StartInfo = New ProcessStartInfo("mono", $"""{GetType(Proyecto).Assembly.Location}"" ""{Comandos(bda, "0.8 1.2 1.5")}""") With {.UseShellExecute = False}
+        hijo.StartInfo = New ProcessStartInfo("mono", $"""{GetType(Proyecto).Assembly.Location}"" ""{Comandos(bda, "0.8 1.2 1.5 2")}""") With {.UseShellExecute = False}
         hijo.Start()
         Assert.True(hijo.WaitForExit(120000))
         Dim filas = Datos(bda, 1).taPlayDatos.GetData().Where(Function(o) o.Simulacion = 1 And o.Codigo > 100 And o.Codigo < 200)

@@ -180,7 +180,7 @@ Friend Class Procesador
 
             If cambios.Count < 1 Then Return True
             ' ordena cambios por codigo
-            cambios.OrderBy(Function(o) o.Codigo)
+            cambios = cambios.OrderBy(Function(o) o.Codigo).ToList()
             ' Leer todos los datos de los canales de aportaciones necesarios
             Dim ftApo As Integer
             RaiseEvent MostrarMensaje(msgTipoAportaciones, New EventArgs)
@@ -244,6 +244,7 @@ Friend Class Procesador
                 Catch ex As Exception
 
                 End Try
+                srApoAux.Close()
                 ' coApos contiene todos los datos de las aportaciones de cada elemento del dtAportas mayores de 
                 Dim sumApo As Single
                 Dim iCol As Integer
@@ -533,7 +534,7 @@ Friend Class Procesador
         End Structure
     End Class
     ''' <summary>
-    ''' One entry per Variante node in the header commands; only the loaded one has an editor.
+    ''' One entry per Variante node in the header commands, each on the shared editor.
     ''' </summary>
     Private ReadOnly _variantes As New List(Of Variante)
 
@@ -575,7 +576,7 @@ Friend Class Procesador
                     _variantes.Add(_varianteCargada)
                 Else
                     'generar nuevas variantes
-                    Dim nVar As New Variante
+                    Dim nVar As New Variante(aqtDataEdit, idLeida)
                     nVar.Id = idLeida
                     _variantes.Add(nVar)
                 End If
@@ -737,27 +738,30 @@ Friend Class Procesador
                     ' directory and runs in the scenario folder. The previous directory is
                     ' restored after the run.
                     IO.Directory.SetCurrentDirectory(dirEscSim)
-                    RaiseEvent MostrarMensaje(msgEscribiendoSimges, New EventArgs)
-                    Dim ges As New AQTEscrituraDatos.simges
-                    ExitoEscritura = ges.EscribeSimges(miVariante.Editor.RutaBaseDatos, miVariante.Editor.Escenario)
-                    ges.Dispose()
-                    ' A non-empty string from EscribeSimges is an error text and stops the whole
-                    ' run.
-                    If ExitoEscritura <> "" Then MsgBox(ExitoEscritura, MsgBoxStyle.Critical, Nothing) : Return False
-                    ' Lanza simges
-                    ' corregir si no existe el codigo de fin
-                    Dim cadenaCos As String
-                    cadenaCos = IO.File.ReadAllText(IO.Path.Combine(dirEscSim, "costos.dat"))
-                    ' costos.dat must exist. If it has no CODFIN marker, one is appended with the
-                    ' value 1.
-                    If Not cadenaCos.Contains("CODFIN") Then
-                        cadenaCos &= vbCrLf & "CODFIN" & vbCrLf & "1"
-                        IO.File.WriteAllText(IO.Path.Combine(dirEscSim, "costos.dat"), cadenaCos)
-                    End If
-                    EjecutaPrograma(ejecAux, modelo.ToUpper)
-                    IO.Directory.SetCurrentDirectory(DirActual)
+                    Try
+                        RaiseEvent MostrarMensaje(msgEscribiendoSimges, New EventArgs)
+                        Dim ges As New AQTEscrituraDatos.simges
+                        ExitoEscritura = ges.EscribeSimges(miVariante.Editor.RutaBaseDatos, miVariante.Editor.Escenario)
+                        ges.Dispose()
+                        ' A non-empty string from EscribeSimges is an error text and stops the whole
+                        ' run.
+                        If ExitoEscritura <> "" Then MsgBox(ExitoEscritura, MsgBoxStyle.Critical, Nothing) : Return False
+                        ' Lanza simges
+                        ' corregir si no existe el codigo de fin
+                        Dim cadenaCos As String
+                        cadenaCos = IO.File.ReadAllText(IO.Path.Combine(dirEscSim, "costos.dat"))
+                        ' costos.dat must exist. If it has no CODFIN marker, one is appended with the
+                        ' value 1.
+                        If Not cadenaCos.Contains("CODFIN") Then
+                            cadenaCos &= vbCrLf & "CODFIN" & vbCrLf & "1"
+                            IO.File.WriteAllText(IO.Path.Combine(dirEscSim, "costos.dat"), cadenaCos)
+                        End If
+                        EjecutaPrograma(ejecAux, modelo.ToUpper)
+                    Finally
+                        IO.Directory.SetCurrentDirectory(DirActual)
+                    End Try
                 Case "optiges"
-                Case "False"
+                Case "false"
                     Exit For
                 ' Any other model value is taken as the path of an executable, started with no
                 ' arguments.
@@ -947,27 +951,30 @@ Friend Class Procesador
             ' tabla.txt is reopened for each result row and read from the top: one line per month,
             ' one column per series, only the first nfilas lines used.
             archDat = FileIO.FileSystem.OpenTextFileReader(IO.Path.Combine(dirEscenario, "tabla.txt"), System.Text.Encoding.UTF8)
-            For i As Integer = 0 To nfilas - 1
-                Dim strFila() As String
-                strFila = Split(archDat.ReadLine, New String(separs))
-                If strFila.Length < maximoposicion Then
-                    Throw New Exception(String.Format(errorLeyendoResultados, i, strFila.Length, maximoposicion, accion))
-                End If
-                Dim single_try, suma As Single
-                suma = 0
-                For j As Integer = 0 To iTable - 1
-                    ' Fields that do not parse add nothing to the sum instead of failing.
-                    If Single.TryParse(strFila(posiciones(j)).Trim, _
-                                       Globalization.NumberStyles.AllowLeadingSign Or _
-                                       Globalization.NumberStyles.AllowDecimalPoint Or _
-                                       Globalization.NumberStyles.AllowExponent _
-                                       , formato, single_try) Then
-                        suma += single_try
+            Try
+                For i As Integer = 0 To nfilas - 1
+                    Dim strFila() As String
+                    strFila = Split(archDat.ReadLine, New String(separs))
+                    If strFila.Length <= maximoposicion Then
+                        Throw New Exception(String.Format(errorLeyendoResultados, i, strFila.Length, maximoposicion + 1, accion))
                     End If
+                    Dim single_try, suma As Single
+                    suma = 0
+                    For j As Integer = 0 To iTable - 1
+                        ' Fields that do not parse add nothing to the sum instead of failing.
+                        If Single.TryParse(strFila(posiciones(j)).Trim, _
+                                           Globalization.NumberStyles.AllowLeadingSign Or _
+                                           Globalization.NumberStyles.AllowDecimalPoint Or _
+                                           Globalization.NumberStyles.AllowExponent _
+                                           , formato, single_try) Then
+                            suma += single_try
+                        End If
+                    Next
+                    resRes.Valores(i) = suma
                 Next
-                resRes.Valores(i) = suma
-            Next
-            archDat.Close()
+            Finally
+                archDat.Close()
+            End Try
             _seriesResumenResultados.Add(resRes)
         Next
         Return True
@@ -1023,7 +1030,7 @@ Friend Class Procesador
                     ' Each row ends with a tab, so it has one more field than there are series; a
                     ' shorter row throws.
                     If j > valores.Length - 1 Then Throw New Exception(String.Format(errorCargandoResultados, j, i))
-                    resRes.Valores(i) = CSng(valores(j))
+                    resRes.Valores(i) = Single.Parse(valores(j), Globalization.CultureInfo.InvariantCulture)
                 Next
                 _seriesResumenResultados.Add(resRes)
             End If
@@ -1050,67 +1057,70 @@ Friend Class Procesador
         Dim swGraf As IO.StreamWriter
         ' False overwrites the file on each run.
         swGraf = FileIO.FileSystem.OpenTextFileWriter(arch, False, System.Text.Encoding.UTF8)
-        swGraf.NewLine = vbCrLf
-        swGraf.WriteLine("<CONTENIDO>")
-        swGraf.WriteLine("AQTPlay: Simulacion " & iSim & " -- Fecha y hora: " & Date.Now.ToString)
-        ' Earlier content longer than 9 characters is carried over without its first 9 characters,
-        ' so headers of earlier runs pile up under "Simulaciones anteriores".
-        If _ecoStrContenido.Length > 9 Then swGraf.WriteLine("Simulaciones anteriores:" & vbCrLf & Space(7) & Microsoft.VisualBasic.Right(_ecoStrContenido, _ecoStrContenido.Length - 9))
-        swGraf.WriteLine("</CONTENIDO>")
-        swGraf.WriteLine("<NUMEROSERIES>")
-        swGraf.WriteLine(_seriesResumenResultados.Count)
-        swGraf.WriteLine("</NUMEROSERIES>")
-        swGraf.WriteLine("<CONFIGTABLA>")
-        swGraf.WriteLine("-17")
-        swGraf.WriteLine("</CONFIGTABLA>")
-        swGraf.WriteLine("<CONFIGTITULOS>")
-        swGraf.WriteLine("2")
-        swGraf.WriteLine("Resultado")
-        swGraf.WriteLine("Simulación")
-        swGraf.WriteLine("</CONFIGTITULOS>")
-        swGraf.WriteLine("<TITULOS>")
-        For Each serie In _seriesResumenResultados
-            swGraf.Write(tituloEntreComillas(serie.TituloResultado))
-            swGraf.Write(Chr(9))
-        Next
-        swGraf.WriteLine()
-        For Each serie In _seriesResumenResultados
-            swGraf.Write(tituloEntreComillas(serie.TituloSimulacion))
-            swGraf.Write(Chr(9))
-        Next
-        swGraf.WriteLine()
-        swGraf.WriteLine("</TITULOS>")
-        ' The period runs from month 10 of ANIINI to month 9 of ANIINI plus the year count,
-        ' matching the summaries' start month.
-        swGraf.WriteLine("<ANIINI>" & _ecoAnio1 & "</ANIINI>" & vbCrLf & "<MESINI>" & 10 & "</MESINI>")
-        swGraf.WriteLine("<ANIFIN>" & _ecoAnio1 + _ecoNAnis & "</ANIFIN>" & vbCrLf & "<MESFIN>" & 9 & "</MESFIN>")
-        swGraf.WriteLine("<CODELEMENTOS>")
-        For Each serie In _seriesResumenResultados
-            swGraf.Write(serie.CodResultado)
-            swGraf.Write(Chr(9))
-        Next
-        swGraf.WriteLine()
-        For Each serie In _seriesResumenResultados
-            swGraf.Write(serie.CodSimulacion)
-            swGraf.Write(Chr(9))
-        Next
-        swGraf.WriteLine()
-        swGraf.WriteLine("</CODELEMENTOS>")
-        swGraf.WriteLine("<SERIES>")
-        ' _ecoNAnis comes from the last CalculaResumen1Simulacion call. Every series, loaded or
-        ' new, must therefore hold at least that many years of values.
-        For i As Integer = 0 To _ecoNAnis * 12 - 1
+        Try
+            swGraf.NewLine = vbCrLf
+            swGraf.WriteLine("<CONTENIDO>")
+            swGraf.WriteLine("AQTPlay: Simulacion " & iSim & " -- Fecha y hora: " & Date.Now.ToString)
+            ' Earlier content longer than 9 characters is carried over without its first 9 characters,
+            ' so headers of earlier runs pile up under "Simulaciones anteriores".
+            If _ecoStrContenido.Length > 9 Then swGraf.WriteLine("Simulaciones anteriores:" & vbCrLf & Space(7) & Microsoft.VisualBasic.Right(_ecoStrContenido, _ecoStrContenido.Length - 9))
+            swGraf.WriteLine("</CONTENIDO>")
+            swGraf.WriteLine("<NUMEROSERIES>")
+            swGraf.WriteLine(_seriesResumenResultados.Count)
+            swGraf.WriteLine("</NUMEROSERIES>")
+            swGraf.WriteLine("<CONFIGTABLA>")
+            swGraf.WriteLine("-17")
+            swGraf.WriteLine("</CONFIGTABLA>")
+            swGraf.WriteLine("<CONFIGTITULOS>")
+            swGraf.WriteLine("2")
+            swGraf.WriteLine("Resultado")
+            swGraf.WriteLine("Simulación")
+            swGraf.WriteLine("</CONFIGTITULOS>")
+            swGraf.WriteLine("<TITULOS>")
             For Each serie In _seriesResumenResultados
-                ' At least one and at most three decimals, with '.': 12 becomes "12.0" and 3.14159
-                ' becomes "3.142".
-                swGraf.Write(serie.Valores(i).ToString("0.0##", nfi))
+                swGraf.Write(tituloEntreComillas(serie.TituloResultado))
                 swGraf.Write(Chr(9))
             Next
             swGraf.WriteLine()
-        Next
-        swGraf.WriteLine("</SERIES>")
-        swGraf.Flush()
-        swGraf.Close()
+            For Each serie In _seriesResumenResultados
+                swGraf.Write(tituloEntreComillas(serie.TituloSimulacion))
+                swGraf.Write(Chr(9))
+            Next
+            swGraf.WriteLine()
+            swGraf.WriteLine("</TITULOS>")
+            ' The period runs from month 10 of ANIINI to month 9 of ANIINI plus the year count,
+            ' matching the summaries' start month.
+            swGraf.WriteLine("<ANIINI>" & _ecoAnio1 & "</ANIINI>" & vbCrLf & "<MESINI>" & 10 & "</MESINI>")
+            swGraf.WriteLine("<ANIFIN>" & _ecoAnio1 + _ecoNAnis & "</ANIFIN>" & vbCrLf & "<MESFIN>" & 9 & "</MESFIN>")
+            swGraf.WriteLine("<CODELEMENTOS>")
+            For Each serie In _seriesResumenResultados
+                swGraf.Write(serie.CodResultado)
+                swGraf.Write(Chr(9))
+            Next
+            swGraf.WriteLine()
+            For Each serie In _seriesResumenResultados
+                swGraf.Write(serie.CodSimulacion)
+                swGraf.Write(Chr(9))
+            Next
+            swGraf.WriteLine()
+            swGraf.WriteLine("</CODELEMENTOS>")
+            swGraf.WriteLine("<SERIES>")
+            ' _ecoNAnis comes from the last CalculaResumen1Simulacion call. Every series, loaded or
+            ' new, must therefore hold at least that many years of values.
+            For i As Integer = 0 To _ecoNAnis * 12 - 1
+                For Each serie In _seriesResumenResultados
+                    ' At least one and at most three decimals, with '.': 12 becomes "12.0" and 3.14159
+                    ' becomes "3.142".
+                    swGraf.Write(serie.Valores(i).ToString("0.0##", nfi))
+                    swGraf.Write(Chr(9))
+                Next
+                swGraf.WriteLine()
+            Next
+            swGraf.WriteLine("</SERIES>")
+            swGraf.Flush()
+        Finally
+            swGraf.Close()
+        End Try
         swGraf = Nothing
         Return True
     End Function

@@ -294,6 +294,7 @@ Namespace ViewModels
                                 ' Iniciamos estructuras
                                 _directoriosEscenarios = New List(Of String)() From {}
                                 _procesador = Nothing
+                                _miEscenario = 0
                                 Variantes = New ObjectModel.ObservableCollection(Of Variante)()
                                 RaisePropertyChanged("Variantes")
                                 Modificaciones = New List(Of Modificacion)()
@@ -623,7 +624,7 @@ Namespace ViewModels
             Dim p = New Process
             p.StartInfo.FileName = exeTopo
             ' All settings go to exTopo as one XML argument string.
-            p.StartInfo.Arguments = $"<Comandos><ArchivoProy>{_msArchProy}</ArchivoProy><Escenario>{SelectedVariante.EscenarioTrabajo}</Escenario><Oculto>True</Oculto></Comandos>"
+            p.StartInfo.Arguments = $"""<Comandos><ArchivoProy>{_msArchProy}</ArchivoProy><Escenario>{SelectedVariante.EscenarioTrabajo}</Escenario><Oculto>True</Oculto></Comandos>"""
             p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             p.Start()
             ' Blocks until exTopo finishes, so SvgFile is only set after the SVG has been written.
@@ -644,9 +645,12 @@ Namespace ViewModels
 
         Private Sub EjecutaProceso()
             If _procesador IsNot Nothing And SelectedSimulacion IsNot Nothing Then
-                _procesador.EjecutarProceso(SelectedSimulacion.Id) 'Calculo
-                Trabajando = False
-                RaisePropertyChanged("Trabajando")
+                Try
+                    _procesador.EjecutarProceso(SelectedSimulacion.Id) 'Calculo
+                Finally
+                    Trabajando = False
+                    RaisePropertyChanged("Trabajando")
+                End Try
             End If
         End Sub
 
@@ -672,6 +676,7 @@ Namespace ViewModels
             ' Rellenamos los valores
             Dim indice As Integer
             For Each item As String In arrayString
+                If indice >= numModLoaded Then Exit For
                 SelectedSimulacion.ModificacionesList(indice).Valor = Val(item)
                 indice += 1
             Next
@@ -685,6 +690,7 @@ Namespace ViewModels
         ''' renumbered value before it is passed to the processor.
         ''' </summary>
         Private Sub Calcular(param As Object, Optional oculto As Boolean = False)
+            If Trabajando Then Return
             If _mcAqtData Is Nothing Then
                 MostrarMensaje("Debe abrir primero un proyecto.", New EventArgs)
                 Return
@@ -740,7 +746,7 @@ Namespace ViewModels
                 Dim proceso As New Process()
                 proceso.StartInfo = New ProcessStartInfo() With {
                     .FileName = exe,
-                    .Arguments = fichero
+                    .Arguments = $"""{fichero}"""
                 }
                 ' The viewer runs on its own; it is not awaited.
                 proceso.Start()
