@@ -59,7 +59,8 @@ Public Class CalculoTests
         Assert.Equal(4, CInt(lector.DameValor("NUMEROSERIES", 0)))
         Assert.Equal({"0", "0", "1", "1", ""}, Split(lector.DameValor("CODELEMENTOS", 0), vbCrLf)(2).Split(CChar(vbTab)))
 
-        Dim seriesBase = Split(lector.DameValor("SERIES", 0), vbCrLf).Select(Function(f) String.Join(vbTab, f.Split(CChar(vbTab)).Take(2)))
+        Dim seriesBase = Function(l As LectorComandos) Split(l.DameValor("SERIES", 0), vbCrLf).Select(Function(f) String.Join(vbTab, f.Split(CChar(vbTab)).Take(2))).ToList()
+        Dim antes = seriesBase(lector)
         vm.SelectedSimulacion.ModificacionesList(2).Valor = 0.5
         Assert.True(Llama(vm, "GuardaBdaDatosPlayer"))
         Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
@@ -72,7 +73,7 @@ Public Class CalculoTests
         lector = Info(bda)
         Assert.Equal(4, CInt(lector.DameValor("NUMEROSERIES", 0)))
         Assert.Contains("Simulaciones anteriores", lector.DameValor("CONTENIDO", 0))
-        Assert.Equal(seriesBase, Split(lector.DameValor("SERIES", 0), vbCrLf).Select(Function(f) String.Join(vbTab, f.Split(CChar(vbTab)).Take(2))))
+        Assert.Equal(antes, seriesBase(lector))
         Assert.Equal(base.DameTomaRow(31).gtDotAnual * 0.5F, trabajo.DameTomaRow(31).gtDotAnual)
 
         ' A program row without a model ends the list of programs.
