@@ -80,7 +80,7 @@ Friend Class Procesador
                 'Primero obtener los códigos de los cambios aportaciones
                 ' cargo las ediciones del cp en una lista
                 Dim prlEdic As AQTData.AQTDataSet.PlayDatosRow
-                Dim elemEdiAportaVar, elemEdiAportaMed As New List(Of DatosEdiciones)
+                Dim elemEdiAportaciones, elemEdiDemandas As New List(Of DatosEdiciones)
                 ' busca las ediciones de aportaciones
                 Dim accion As String
                 For Each prlEdic In _mcPyEdit.AqtData.dtPlayDatos.Rows
@@ -121,7 +121,7 @@ Friend Class Procesador
                                 Next
                                 ' Both inflow actions share this list; MedVar tells
                                 ' EditaAportaciones which formula to apply.
-                                elemEdiAportaVar.Add(datAportasEd)
+                                elemEdiAportaciones.Add(datAportasEd)
                             Case "EditDemandas"
                                 ' si es una edicion de demandas
                                 Dim datDemandsEd As DatosEdiciones
@@ -144,7 +144,7 @@ Friend Class Procesador
                                 For j As Integer = 0 To strElemsEditD.Length - 1
                                     datDemandsEd.Elems.Add(CInt(strElemsEditD(j)))
                                 Next
-                                elemEdiAportaMed.Add(datDemandsEd)
+                                elemEdiDemandas.Add(datDemandsEd)
                             Case Else
                                 ' An unknown action is reported and its row skipped; the remaining
                                 ' edits still run.
@@ -155,12 +155,12 @@ Friend Class Procesador
                 RaiseEvent MostrarMensaje(msgEditandoAportaciones, New EventArgs)
                 ' hacer ediciones de aportaciones
                 Dim resAportas As Boolean
-                resAportas = EditaAportaciones(elemEdiAportaVar)
+                resAportas = EditaAportaciones(elemEdiAportaciones)
                 If Not resAportas Then Return False
                 RaiseEvent MostrarMensaje(msgEditandoDemandas, New EventArgs)
                 ' hacer ediciones de demandas
                 Dim resDemandas As Boolean
-                resDemandas = EditaDemandas(elemEdiAportaMed)
+                resDemandas = EditaDemandas(elemEdiDemandas)
                 If Not resDemandas Then Return False
 
                 Return True ' todo va bien
@@ -193,7 +193,7 @@ Friend Class Procesador
             nApos = dtCodEle.Rows.Count
             Dim dtEditables As New AQTData.AQTDataSet.TAuxMensualHistorDataTable
             Dim dtArchAporta As AQTData.AQTDataSet.AportacionArchivoDataTable
-            Dim maxEleApo As Integer
+            Dim anioInicial As Integer
             ' Source 3 reads a text file named by the base scenario, and source 2 reads the base
             ' database. Any other value leaves casos and dtEditables empty.
             If ftApo = 3 Then
@@ -206,14 +206,14 @@ Friend Class Procesador
                 End If
                 RaiseEvent MostrarMensaje(msgLeyendoArchAporta, New EventArgs)
                 Dim srApoAux As System.IO.StreamReader
-                Dim nAnis As Integer
+                Dim nColumnas As Integer
                 srApoAux = FileIO.FileSystem.OpenTextFileReader(archApo, System.Text.Encoding.UTF8)
-                ' Header layout: three lines are skipped, the fourth is read into nAnis and sets
+                ' Header layout: three lines are skipped, the fourth is read into nColumnas and sets
                 ' how many values each data row holds, and the fifth is skipped.
                 srApoAux.ReadLine()
                 srApoAux.ReadLine()
                 srApoAux.ReadLine()
-                nAnis = srApoAux.ReadLine
+                nColumnas = srApoAux.ReadLine
                 ' Se leen todos los datos en una Collection  de arrays
                 Dim coApos As New ObjectModel.Collection(Of Single())
                 Dim aporAux() As String
@@ -221,24 +221,24 @@ Friend Class Procesador
                 ' Any parse failure, including a short or blank row, ends reading silently and
                 ' keeps the rows already in coApos.
                 Try
-                    ' The first token of the first data row gives maxEleApo, used below as the
-                    ' starting year. The second token is skipped, and the nAnis values follow from
+                    ' The first token of the first data row gives anioInicial, used below as the
+                    ' starting year. The second token is skipped, and the nColumnas values follow from
                     ' the third token on.
                     aporAux = srApoAux.ReadLine.Split({" "c, Chr(9)}, StringSplitOptions.RemoveEmptyEntries)
-                    maxEleApo = CInt(aporAux(0))
-                    Dim valsAnno(nAnis - 1) As Single
-                    For j As Integer = 0 To nAnis - 1
-                        valsAnno(j) = CSng(aporAux(j + 2))
+                    anioInicial = CInt(aporAux(0))
+                    Dim valsPrimerMes(nColumnas - 1) As Single
+                    For j As Integer = 0 To nColumnas - 1
+                        valsPrimerMes(j) = CSng(aporAux(j + 2))
                     Next
-                    coApos.Add(valsAnno)
+                    coApos.Add(valsPrimerMes)
                     ' Each row is one month; reading stops at end of file.
                     Do
                         aporAux = srApoAux.ReadLine.Split({" "c, Chr(9)}, StringSplitOptions.RemoveEmptyEntries)
-                        Dim valsAnYo(nAnis - 1) As Single
-                        For j As Integer = 0 To nAnis - 1
-                            valsAnYo(j) = CSng(aporAux(j + 2))
+                        Dim valsMes(nColumnas - 1) As Single
+                        For j As Integer = 0 To nColumnas - 1
+                            valsMes(j) = CSng(aporAux(j + 2))
                         Next
-                        coApos.Add(valsAnYo)
+                        coApos.Add(valsMes)
                     Loop Until srApoAux.EndOfStream
 
                 Catch ex As Exception
@@ -258,7 +258,7 @@ Friend Class Procesador
                     iCol = DameColumna(codEle, dtArchAporta)
                     ' Columna counts file columns from 1, while the row arrays index from 0.
                     iCol -= 1
-                    anno = CShort(maxEleApo)
+                    anno = CShort(anioInicial)
                     ' The series starts in month 10 and rolls to month 1 of the next year after
                     ' month 12. Starting at 1980, rows 0 to 3 are 1980/10, 1980/11, 1980/12 and
                     ' 1981/1. The info file uses the same start month.
@@ -348,7 +348,7 @@ Friend Class Procesador
             If cambios.Count < 1 Then Return True
             Dim dmds As New Dictionary(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable)
             Dim dmds_ed As New Dictionary(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable)
-            Dim dmds_tc As New List(Of DatosEdiciones)
+            Dim cambiosTomas As New List(Of DatosEdiciones)
             Dim elemsDem As AQTData.AQTDataSet.TAuxEscElemDataTable
             elemsDem = _mcPyBase.GetElementos(40)
 
@@ -396,7 +396,7 @@ Friend Class Procesador
                     For Each aux In elemsDem
                         If aux.NudoDestino = elem Then dmaux.Elems.Add(aux.CodElemento)
                     Next
-                    dmds_tc.Add(dmaux)
+                    cambiosTomas.Add(dmaux)
                 Next
             Next
             ' ahora todas las demandas editadas se escriben en el cp actual
@@ -404,29 +404,29 @@ Friend Class Procesador
                 _mcPyEdit.EscribeDemanda(aux.Key, aux.Value, 214)
             Next
 
-            Dim dmst As New Dictionary(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable)
+            Dim puntasTomas As New Dictionary(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable)
             Dim tcs As New Dictionary(Of Integer, AQTData.AQTDataSet.TomaDemandaRow)
-            Dim dmds_ct As New Dictionary(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable)
+            Dim puntasTomasEd As New Dictionary(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable)
             Dim tcs_ed As New Dictionary(Of Integer, AQTData.AQTDataSet.TomaDemandaRow)
-            For Each cam In dmds_tc
+            For Each cam In cambiosTomas
                 Dim coef As Single
                 coef = cam.Coef
                 For Each elemQ In cam.Elems
                     Dim demAux As AQTData.AQTDataSet.TAuxMensualMedioDataTable
                     Dim demM As AQTData.AQTDataSet.TAuxMensualMedioDataTable
-                    If Not dmst.ContainsKey(elemQ) Then
+                    If Not puntasTomas.ContainsKey(elemQ) Then
                         demAux = _mcPyBase.AqtData.DamePuntaMensualToma(elemQ)
                         If demAux.Rows.Count < 12 Then Throw New Exception(String.Format(errorToma, elemQ))
-                        dmst.Add(elemQ, demAux)
+                        puntasTomas.Add(elemQ, demAux)
                     End If
-                    If dmds_ct.ContainsKey(elemQ) Then
+                    If puntasTomasEd.ContainsKey(elemQ) Then
                         ' si la demanda ya ha sido editada
                         For k As Integer = 0 To 11
-                            dmds_ct.Item(elemQ).Item(k).Valor = dmds_ct.Item(elemQ).Item(k).Valor * coef
+                            puntasTomasEd.Item(elemQ).Item(k).Valor = puntasTomasEd.Item(elemQ).Item(k).Valor * coef
                         Next
                     Else
                         demM = New AQTData.AQTDataSet.TAuxMensualMedioDataTable
-                        For Each data As AQTData.AQTDataSet.TAuxMensualMedioRow In dmst(elemQ)
+                        For Each data As AQTData.AQTDataSet.TAuxMensualMedioRow In puntasTomas(elemQ)
                             Dim demRow As AQTData.AQTDataSet.TAuxMensualMedioRow
                             demRow = CType(demM.NewRow, AQTData.AQTDataSet.TAuxMensualMedioRow)
                             demRow.Valor = data.Valor * coef
@@ -436,7 +436,7 @@ Friend Class Procesador
                             demRow.TipoDato = data.TipoDato
                             demM.Rows.Add(demRow)
                         Next
-                        dmds_ct.Add(elemQ, demM)
+                        puntasTomasEd.Add(elemQ, demM)
                     End If
                     If Not tcs.ContainsKey(elemQ) Then
                         Dim toma As AQTData.AQTDataSet.TomaDemandaRow
@@ -456,9 +456,9 @@ Friend Class Procesador
                 Next
             Next
             ' ahora todos los literales editados se escriven en el cp actual
-            For Each aux As KeyValuePair(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable) In dmds_ct
+            For Each aux As KeyValuePair(Of Integer, AQTData.AQTDataSet.TAuxMensualMedioDataTable) In puntasTomasEd
                 _mcPyEdit.EscribeDemanda(aux.Key, aux.Value, 210)
-                ' Every key of dmds_ct was also added to tcs_ed in the loop above.
+                ' Every key of puntasTomasEd was also added to tcs_ed in the loop above.
                 _mcPyEdit.AqtData.UpdateTomaRow(tcs_ed.Item(aux.Key))
             Next
 
@@ -885,7 +885,7 @@ Friend Class Procesador
         formato = New Globalization.CultureInfo("en-US")
         Dim listaSim As IEnumerable(Of AQTData.AQTDataSet.PlayDatosRow)
         Dim canales() As Integer
-        Dim codDato, numCanales, iTable As Integer
+        Dim codDato, tipoElem, nCanales As Integer
         listaSim = From rowPro In _procesos _
                    Where rowPro.Simulacion = iSim And rowPro.Codigo > 300 And rowPro.Codigo < 400
         For Each pro As AQTData.AQTDataSet.PlayDatosRow In listaSim
@@ -906,10 +906,10 @@ Friend Class Procesador
             Select Case accion
                 Case "SumaDeficit"
                     codDato = 303
-                    numCanales = 30
+                    tipoElem = 30
                 Case "SumaVolEmbalsado"
                     codDato = 322
-                    numCanales = 12
+                    tipoElem = 12
             End Select
             ' obtener los canales que deben ser utilizados en el calculo
             Dim canelems As String() = Split(DameValorComandos(iSim, pro.Codigo, "CodElementos"))
@@ -917,20 +917,20 @@ Friend Class Procesador
                 ' se buscan todos los canales del tipo correspondiente
                 ' se buscan los canales de demanda suministrada
                 Dim esas As AQTData.AQTDataSet.TAuxEscElemDataTable
-                esas = _editor.GetElementos(numCanales)
-                iTable = esas.Rows.Count
-                ReDim canales(iTable)
-                For j As Integer = 0 To iTable - 1
+                esas = _editor.GetElementos(tipoElem)
+                nCanales = esas.Rows.Count
+                ReDim canales(nCanales)
+                For j As Integer = 0 To nCanales - 1
                     canales(j) = esas.Item(j).CodElemento
                 Next
             Else
-                iTable = canelems.Length
-                ReDim canales(iTable)
-                For j As Integer = 0 To iTable - 1
+                nCanales = canelems.Length
+                ReDim canales(nCanales)
+                For j As Integer = 0 To nCanales - 1
                     canales(j) = CInt(canelems(j))
                 Next
             End If
-            Dim posiciones(iTable) As Integer
+            Dim posiciones(nCanales) As Integer
             Dim maximoposicion As Integer = 0
             Dim nseleccionados As Integer = 0
             ' posiciones keeps the column index of each series whose data code and element code
@@ -943,8 +943,8 @@ Friend Class Procesador
                 End If
             Next
             ' Fewer matching series than requested channels aborts with an exception.
-            If nseleccionados < iTable Then
-                Throw New Exception(String.Format(errorCalculandoAccion, accion, nseleccionados, iTable))
+            If nseleccionados < nCanales Then
+                Throw New Exception(String.Format(errorCalculandoAccion, accion, nseleccionados, nCanales))
             End If
             ReDim resRes.Valores(nfilas)
             Dim archDat As IO.StreamReader
@@ -958,16 +958,16 @@ Friend Class Procesador
                     If strFila.Length <= maximoposicion Then
                         Throw New Exception(String.Format(errorLeyendoResultados, i, strFila.Length, maximoposicion + 1, accion))
                     End If
-                    Dim single_try, suma As Single
+                    Dim valorCampo, suma As Single
                     suma = 0
-                    For j As Integer = 0 To iTable - 1
+                    For j As Integer = 0 To nCanales - 1
                         ' Fields that do not parse add nothing to the sum instead of failing.
                         If Single.TryParse(strFila(posiciones(j)).Trim, _
                                            Globalization.NumberStyles.AllowLeadingSign Or _
                                            Globalization.NumberStyles.AllowDecimalPoint Or _
                                            Globalization.NumberStyles.AllowExponent _
-                                           , formato, single_try) Then
-                            suma += single_try
+                                           , formato, valorCampo) Then
+                            suma += valorCampo
                         End If
                     Next
                     resRes.Valores(i) = suma
