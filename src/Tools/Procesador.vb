@@ -154,14 +154,10 @@ Friend Class Procesador
                 Next
                 RaiseEvent MostrarMensaje(msgEditandoAportaciones, New EventArgs)
                 ' hacer ediciones de aportaciones
-                Dim resAportas As Boolean
-                resAportas = EditaAportaciones(elemEdiAportaciones)
-                If Not resAportas Then Return False
+                If Not EditaAportaciones(elemEdiAportaciones) Then Return False
                 RaiseEvent MostrarMensaje(msgEditandoDemandas, New EventArgs)
                 ' hacer ediciones de demandas
-                Dim resDemandas As Boolean
-                resDemandas = EditaDemandas(elemEdiDemandas)
-                If Not resDemandas Then Return False
+                If Not EditaDemandas(elemEdiDemandas) Then Return False
 
                 Return True ' todo va bien
             End If
@@ -224,7 +220,7 @@ Friend Class Procesador
                     ' The first token of the first data row gives anioInicial, used below as the
                     ' starting year. The second token is skipped, and the nColumnas values follow from
                     ' the third token on.
-                    aporAux = srApoAux.ReadLine.Split({" "c, Chr(9)}, StringSplitOptions.RemoveEmptyEntries)
+                    aporAux = srApoAux.ReadLine.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
                     anioInicial = CInt(aporAux(0))
                     Dim valsPrimerMes(nColumnas - 1) As Single
                     For j As Integer = 0 To nColumnas - 1
@@ -233,7 +229,7 @@ Friend Class Procesador
                     coApos.Add(valsPrimerMes)
                     ' Each row is one month; reading stops at end of file.
                     Do
-                        aporAux = srApoAux.ReadLine.Split({" "c, Chr(9)}, StringSplitOptions.RemoveEmptyEntries)
+                        aporAux = srApoAux.ReadLine.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries)
                         Dim valsMes(nColumnas - 1) As Single
                         For j As Integer = 0 To nColumnas - 1
                             valsMes(j) = CSng(aporAux(j + 2))
@@ -633,11 +629,10 @@ Friend Class Procesador
         ' Esta función cambia los parámetros de la presentación actual
         ' almacenados en _varianteCargada 
         Dim idBuscada As Integer
-        Dim salir As Boolean
         idBuscada = CInt(DameValorComandos(iSim, 0, "Variante"))
         _varianteCargada = _variantes.FirstOrDefault(Function(o) o.Id = idBuscada)
         ' hay que recargar los datos base
-        salir = _varianteCargada.IniciaLectorDatosBase
+        _varianteCargada.IniciaLectorDatosBase()
     End Sub
 
     ''' <summary>
@@ -673,7 +668,6 @@ Friend Class Procesador
     Private Function DameComandos(ByVal iSim As Integer, ByVal iCod As Integer) As String
         'Funcion que extrae los comandos  iCod de la simulación iSim
         Dim comandos As String
-        ' Probando con Linq
         Dim rowsel As AQTData.AQTDataSet.PlayDatosRow
         rowsel = _editor.AqtData.dtPlayDatos.FirstOrDefault(Function(o) o.Simulacion = iSim And o.Codigo = iCod)
         ' si lo ha encontrado
@@ -868,7 +862,7 @@ Friend Class Procesador
         ' rows, from month 10 of 1980 to month 9 of 2010.
         Dim nfilas As Integer = 12 * (_ecoNAnis - _ecoAnio1)
         _ecoNAnis -= _ecoAnio1
-        Dim separs() As Char = {Chr(13), Chr(10), Chr(13), Chr(13), Chr(10)}
+        Dim separs() As Char
         Dim coelems() = Split(coelem, vbCrLf)
         ' para posible corrección del error de separación copyfile con precopy
         Dim iCor As Integer = 0
@@ -878,7 +872,7 @@ Friend Class Procesador
         If coelems(0).Length < 3 Then iCor = 1
         ' VB Split treats the whole string as one delimiter, so fields here and in tabla.txt must
         ' be separated by a space followed by a tab. A lone space or a lone tab does not split.
-        separs = {Chr(32), Chr(9)}
+        separs = {" "c, ControlChars.Tab}
         Dim codigoElem() As String = Split(coelems(1 + iCor), New String(separs))
         Dim codigoDato() As String = Split(coelems(2 + iCor), New String(separs))
         ' en-US makes '.' the decimal separator whatever the system culture.
@@ -1079,12 +1073,12 @@ Friend Class Procesador
             swGraf.WriteLine("<TITULOS>")
             For Each serie In _seriesResumenResultados
                 swGraf.Write(tituloEntreComillas(serie.TituloResultado))
-                swGraf.Write(Chr(9))
+                swGraf.Write(vbTab)
             Next
             swGraf.WriteLine()
             For Each serie In _seriesResumenResultados
                 swGraf.Write(tituloEntreComillas(serie.TituloSimulacion))
-                swGraf.Write(Chr(9))
+                swGraf.Write(vbTab)
             Next
             swGraf.WriteLine()
             swGraf.WriteLine("</TITULOS>")
@@ -1095,12 +1089,12 @@ Friend Class Procesador
             swGraf.WriteLine("<CODELEMENTOS>")
             For Each serie In _seriesResumenResultados
                 swGraf.Write(serie.CodResultado)
-                swGraf.Write(Chr(9))
+                swGraf.Write(vbTab)
             Next
             swGraf.WriteLine()
             For Each serie In _seriesResumenResultados
                 swGraf.Write(serie.CodSimulacion)
-                swGraf.Write(Chr(9))
+                swGraf.Write(vbTab)
             Next
             swGraf.WriteLine()
             swGraf.WriteLine("</CODELEMENTOS>")
@@ -1112,7 +1106,7 @@ Friend Class Procesador
                     ' At least one and at most three decimals, with '.': 12 becomes "12.0" and 3.14159
                     ' becomes "3.142".
                     swGraf.Write(serie.Valores(i).ToString("0.0##", nfi))
-                    swGraf.Write(Chr(9))
+                    swGraf.Write(vbTab)
                 Next
                 swGraf.WriteLine()
             Next
@@ -1132,8 +1126,8 @@ Friend Class Procesador
     Private Function tituloEntreComillas(ByVal asTit As String) As String
         Dim strTemp As String
         strTemp = asTit
-        If Left(strTemp, 1) <> Chr(34) Then strTemp = Chr(34) & strTemp
-        If Right(strTemp, 1) <> Chr(34) Then strTemp &= Chr(34)
+        If Left(strTemp, 1) <> ControlChars.Quote Then strTemp = ControlChars.Quote & strTemp
+        If Right(strTemp, 1) <> ControlChars.Quote Then strTemp &= ControlChars.Quote
         Return strTemp
     End Function
 
