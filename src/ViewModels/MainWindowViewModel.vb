@@ -29,7 +29,7 @@ Namespace ViewModels
         Private _miVersion As Integer
         Private _variante As Variante
         Private _modificacion As Modificacion
-        Private _simualMod As Modificacion
+        Private _simulaModificacion As Modificacion
         Private _simulacion As Models.Simulacion
         ''' <summary>
         ''' Filled by GeneraSvg with the scenario folders it creates.
@@ -52,7 +52,7 @@ Namespace ViewModels
 
         Public ReadOnly Property TituloVentana As String
             Get
-                Return CStr(If(LineaComandos, "Aquatool IMPREX", If(SelectedVariante Is Nothing, "AqtPlayer", $"AqtPlayer - {SelectedVariante.Titulo}")))
+                Return If(LineaComandos, "Aquatool IMPREX", If(SelectedVariante Is Nothing, "AqtPlayer", $"AqtPlayer - {SelectedVariante.Titulo}"))
             End Get
         End Property
 
@@ -141,14 +141,14 @@ Namespace ViewModels
 
         Public Property SelectedSimulaModificacion As Modificacion
             Get
-                Return _simualMod
+                Return _simulaModificacion
             End Get
             Set(value As Modificacion)
-                _simualMod = value
-                If _simualMod IsNot Nothing Then
+                _simulaModificacion = value
+                If _simulaModificacion IsNot Nothing Then
                     ' Modificaciones is assigned in IniciaBdaDatosPlayer before any simulation is
                     ' selected.
-                    SelectedModificacion = Modificaciones.FirstOrDefault(Function(o) o.Codigo = _simualMod.Codigo)
+                    SelectedModificacion = Modificaciones.FirstOrDefault(Function(o) o.Codigo = _simulaModificacion.Codigo)
                 End If
                 RaisePropertyChanged("SelectedSimulaModificacion")
             End Set
@@ -406,17 +406,17 @@ Namespace ViewModels
                 Dim reg = (From o As AQTData.AQTDataSet.PlayDatosRow In dt Where o.Simulacion = 0 And o.Codigo > 100 And o.Codigo < 200).ToList()
                 ' Recorremos los registros correspondientes a las modificaciones
                 Modificaciones = New List(Of Modificacion)
-                For Each Me_row As AQTData.AQTDataSet.PlayDatosRow In reg
+                For Each fila As AQTData.AQTDataSet.PlayDatosRow In reg
                     Dim comandos = New LectorComandos()
                     ' Comandos holds XML fragments with no root element, so a root is wrapped
                     ' around them before parsing. Example:
                     ' "<Accion>..</Accion><CodElementos>..</CodElementos>".
-                    comandos.Lee("<AqtPlayer>" + Me_row.Comandos + "</AqtPlayer>")
+                    comandos.Lee("<AqtPlayer>" + fila.Comandos + "</AqtPlayer>")
                     Dim elementos As String = comandos.DameValor("CodElementos", 0)
                     ' The code treats the text "False" as a missing value. Assigning 0 to this
                     ' String stores "0".
                     If elementos.Equals("False") Then elementos = 0
-                    Modificaciones.Add(New Modificacion(Me_row.Codigo, comandos.DameValor("Accion", 0), Me_row.Descripcion, elementos) With {.Valor = 1})
+                    Modificaciones.Add(New Modificacion(fila.Codigo, comandos.DameValor("Accion", 0), fila.Descripcion, elementos) With {.Valor = 1})
                 Next
                 RaisePropertyChanged("Modificaciones")
                 Dim comando As String
@@ -452,24 +452,24 @@ Namespace ViewModels
                 ' Recorremos las simulaciones del proyecto
                 Dim simulaciones As List(Of Integer) = (From o As AQTData.AQTDataSet.PlayDatosRow In dt Where o.Simulacion > 0 Select o.Simulacion).ToList()
                 ' Simulations whose variant id matches no loaded variant are dropped.
-                For Each Me_sim As Integer In simulaciones.Distinct
-                    Dim aqtDataSim As List(Of AQTData.AQTDataSet.PlayDatosRow) = (From o As AQTData.AQTDataSet.PlayDatosRow In dt Where o.Simulacion = Me_sim).ToList()
+                For Each numSim As Integer In simulaciones.Distinct
+                    Dim aqtDataSim As List(Of AQTData.AQTDataSet.PlayDatosRow) = (From o As AQTData.AQTDataSet.PlayDatosRow In dt Where o.Simulacion = numSim).ToList()
                     Dim Simulacion As New Models.Simulacion
                     Dim idVariante As Integer
-                    For Each Me_row As AQTData.AQTDataSet.PlayDatosRow In aqtDataSim
+                    For Each fila As AQTData.AQTDataSet.PlayDatosRow In aqtDataSim
                         Dim comandos = New LectorComandos()
-                        comandos.Lee("<AqtPlayer>" + Me_row.Comandos + "</AqtPlayer>")
-                        If Me_row.Codigo = 0 Then
+                        comandos.Lee("<AqtPlayer>" + fila.Comandos + "</AqtPlayer>")
+                        If fila.Codigo = 0 Then
                             Dim tmp As String = comandos.DameValor("Variante", 0)
                             If tmp.Equals("False") Then tmp = 0
                             idVariante = CInt(tmp)
                             tmp = comandos.DameValor("Titulo", 0)
                             If tmp.Equals("False") Then tmp = "Simualción"
                             Simulacion.Titulo = tmp
-                        ElseIf (Me_row.Codigo > 100) And (Me_row.Codigo < 200) Then
+                        ElseIf (fila.Codigo > 100) And (fila.Codigo < 200) Then
                             ' A simulation's modification values come from Coeficiente. The
                             ' entries in Modificaciones start at 1.
-                            Simulacion.AnyadirModificacion(New Models.Modificacion(Me_row.Codigo, comandos.DameValor("Accion", 0), Me_row.Descripcion, comandos.DameValor("CodElementos", 0)) With {.Valor = Me_row.Coeficiente})
+                            Simulacion.AnyadirModificacion(New Models.Modificacion(fila.Codigo, comandos.DameValor("Accion", 0), fila.Descripcion, comandos.DameValor("CodElementos", 0)) With {.Valor = fila.Coeficiente})
                         End If
                     Next
                     Dim var As Variante = Variantes.FirstOrDefault(Function(o) o.Id = idVariante)
@@ -511,33 +511,33 @@ Namespace ViewModels
             _mcAqtData.BorrarRegistrosSimulaciones()
             'Recorremos las tablas de datos
             Dim dt As AQTData.AQTDataSet.PlayDatosDataTable = _mcAqtData.GetPlayDatos()
-            Dim Me_row As AQTData.AQTDataSet.PlayDatosRow
+            Dim fila As AQTData.AQTDataSet.PlayDatosRow
 
             ' Escribimos las variantes y sus escenarios bases y de trabajo
-            Me_row = (From o As AQTData.AQTDataSet.PlayDatosRow In dt Where o.Simulacion = 0 And o.Codigo = 0).FirstOrDefault
+            fila = (From o As AQTData.AQTDataSet.PlayDatosRow In dt Where o.Simulacion = 0 And o.Codigo = 0).FirstOrDefault
             ' Replaces the header with one <Variante> node per variant.
-            Me_row.Comandos = Variantes.Aggregate(String.Empty, Function(current, va) current + "<Variante><Id>" + CStr(va.Id) + "</Id><Titulo>" + va.Titulo + "</Titulo><EscenarioPlay>" + CStr(va.EscenarioTrabajo) + "</EscenarioPlay><EscenarioBase>" + CStr(va.EscenarioBase) + "</EscenarioBase></Variante>")
+            fila.Comandos = Variantes.Aggregate(String.Empty, Function(current, va) current + "<Variante><Id>" + CStr(va.Id) + "</Id><Titulo>" + va.Titulo + "</Titulo><EscenarioPlay>" + CStr(va.EscenarioTrabajo) + "</EscenarioPlay><EscenarioBase>" + CStr(va.EscenarioBase) + "</EscenarioBase></Variante>")
             ' Escribimos las simulaciones
             ' Existen tantas simulaciones como variantes para poder darle titulos diferentes a cada variante
             Dim numSimulacion As Integer = 1
             For Each va As Models.Variante In Variantes
                 For Each sim As Models.Simulacion In va.SimulacionList
-                    Me_row = CType(dt.NewRow, AQTData.AQTDataSet.PlayDatosRow)
-                    Me_row.Simulacion = numSimulacion
-                    Me_row.Codigo = 0
-                    Me_row.Comandos = "<Variante>" + CStr(va.Id) + "</Variante><Titulo>" + sim.Titulo + "</Titulo>"
-                    dt.Rows.Add(Me_row) ' Agregamos la cabecera de la simulación
+                    fila = CType(dt.NewRow, AQTData.AQTDataSet.PlayDatosRow)
+                    fila.Simulacion = numSimulacion
+                    fila.Codigo = 0
+                    fila.Comandos = "<Variante>" + CStr(va.Id) + "</Variante><Titulo>" + sim.Titulo + "</Titulo>"
+                    dt.Rows.Add(fila) ' Agregamos la cabecera de la simulación
 
                     ' Escribimos las modificaciones
                     For Each modifi As Models.Modificacion In sim.ModificacionesList
-                        Me_row = CType(dt.NewRow, AQTData.AQTDataSet.PlayDatosRow)
-                        Me_row.Simulacion = numSimulacion
-                        Me_row.Codigo = modifi.Codigo
-                        Me_row.Comandos = "<Accion>" + modifi.Etiqueta + "</Accion><CodElementos>" + modifi.CodElementos + "</CodElementos>"
+                        fila = CType(dt.NewRow, AQTData.AQTDataSet.PlayDatosRow)
+                        fila.Simulacion = numSimulacion
+                        fila.Codigo = modifi.Codigo
+                        fila.Comandos = "<Accion>" + modifi.Etiqueta + "</Accion><CodElementos>" + modifi.CodElementos + "</CodElementos>"
                         ' Valor is narrowed to Single for storage.
-                        Me_row.Coeficiente = CSng(modifi.Valor)
-                        Me_row.Descripcion = modifi.Descripcion
-                        dt.Rows.Add(Me_row)
+                        fila.Coeficiente = CSng(modifi.Valor)
+                        fila.Descripcion = modifi.Descripcion
+                        dt.Rows.Add(fila)
                     Next
 
                     ' Añadimos las definiciones de puntos del sistema
@@ -546,12 +546,12 @@ Namespace ViewModels
                     ' Las definiciones de puntos
                     Dim tmpLista As List(Of AQTData.AQTDataSet.PlayDatosRow) = New List(Of AQTData.AQTDataSet.PlayDatosRow)
                     For Each rowP As AQTData.AQTDataSet.PlayDatosRow In enuRow
-                        Me_row = CType(dt.NewRow, AQTData.AQTDataSet.PlayDatosRow)
-                        Me_row.Simulacion = numSimulacion
-                        Me_row.Codigo = rowP.Codigo
-                        Me_row.Comandos = rowP.Comandos
-                        Me_row.Descripcion = rowP.Descripcion
-                        tmpLista.Add(Me_row)
+                        fila = CType(dt.NewRow, AQTData.AQTDataSet.PlayDatosRow)
+                        fila.Simulacion = numSimulacion
+                        fila.Codigo = rowP.Codigo
+                        fila.Comandos = rowP.Comandos
+                        fila.Descripcion = rowP.Descripcion
+                        tmpLista.Add(fila)
                     Next
                     For Each rowT As AQTData.AQTDataSet.PlayDatosRow In tmpLista
                         dt.Rows.Add(rowT)
@@ -610,13 +610,13 @@ Namespace ViewModels
             End If
 
             Dim topoFile As String = Path.Combine(SelectedVariante.RutaEscTrabajo, "AQT_Esquema.svg")
-            Dim tmp As String = IO.Directory.GetCurrentDirectory()
+            Dim dirActual As String = IO.Directory.GetCurrentDirectory()
             IO.Directory.SetCurrentDirectory(SelectedVariante.RutaEscTrabajo)
 
             Dim exeTopo As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "exTopo.exe")
             If Not File.Exists(exeTopo) Then
                 MostrarMensaje("No existe la herramienta para crear la imagen de la topología.", New EventArgs)
-                IO.Directory.SetCurrentDirectory(tmp)
+                IO.Directory.SetCurrentDirectory(dirActual)
                 Trabajando = False
                 RaisePropertyChanged("Trabajando")
                 Return
@@ -638,7 +638,7 @@ Namespace ViewModels
             File.WriteAllText(topoFile, html)
             SvgFile = topoFile
             RaisePropertyChanged("SvgFile")
-            IO.Directory.SetCurrentDirectory(tmp)
+            IO.Directory.SetCurrentDirectory(dirActual)
             Trabajando = False
             RaisePropertyChanged("Trabajando")
         End Sub
