@@ -55,7 +55,7 @@ Class EditorAqtData
         '  Actualiza el escenario actual de trabajo
         '
         Dim row As AQTData.AQTDataSet.EscenarioRow
-        ' If no row matches, the pra fields keep the previous scenario's values while _miScenario
+        ' If no row matches, the pra fields keep the previous scenario's values while _miEscenario
         ' still takes newEscenario.
         For Each row In AqtData.dsEscenarios.Rows
             If row.CodEscenario = newEscenario Then
@@ -103,9 +103,9 @@ Class EditorAqtData
         End If
         For Each row As AQTData.AQTDataSet.TAuxEscElemRow In _tAuxEscElem.Rows
             If row.CodTipoElem = 20 Then
-                Dim row1 As AQTData.AQTDataSet.AportacionArchivoRow = AqtData.DameAportacionArchivoRow(row.CodElemento)
+                Dim rowArchivo As AQTData.AQTDataSet.AportacionArchivoRow = AqtData.DameAportacionArchivoRow(row.CodElemento)
                 ' ImportRow copies the row, so the cached list is left unchanged.
-                dt.ImportRow(row1)
+                dt.ImportRow(rowArchivo)
 
 
             End If
