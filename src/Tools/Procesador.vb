@@ -261,9 +261,8 @@ Friend Class Procesador
                     mes = 10
 
                     For i As Integer = 0 To coApos.Count - 1
-                        Dim rowAux As AQTData.AQTDataSet.TAuxMensualHistorRow
                         ' Each row is keyed to the edit scenario, not the base one.
-                        rowAux = dtEditables.AddTAuxMensualHistorRow(anno, mes, coApos.Item(i)(iCol), 202, codEle, _mcPyEdit.Escenario)
+                        dtEditables.AddTAuxMensualHistorRow(anno, mes, coApos.Item(i)(iCol), 202, codEle, _mcPyEdit.Escenario)
                         sumApo += coApos.Item(i)(iCol)
                         mes += 1
                         If mes = 13 Then mes = 1 : anno += CShort(1)
