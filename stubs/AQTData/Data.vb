@@ -33,11 +33,11 @@ Public Class Data
     End Property
 
     Private Function Comando(c As SqliteConnection, sql As String, p() As Object) As SqliteCommand
-        Dim k As New SqliteCommand(sql, c)
+        Dim cmd As New SqliteCommand(sql, c)
         For i = 0 To p.Length - 1
-            k.Parameters.AddWithValue("@p" & i, p(i))
+            cmd.Parameters.AddWithValue("@p" & i, p(i))
         Next
-        Return k
+        Return cmd
     End Function
 
     Private Function Abrir(Optional ruta As String = Nothing) As SqliteConnection
